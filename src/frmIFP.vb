@@ -7,7 +7,7 @@ Partial Friend Class frmIFP
     Dim Ack_flag As Boolean, Link_flag As Boolean
     Dim Tx_buff As String
     Dim Count_st As Integer
-    Dim REF_data_table() As String
+    Dim REF_data_table(1024) As String
     Dim Ref_data_table_no As Integer
     Dim In_Filename As String
     Dim Setup_dir As String
@@ -156,16 +156,18 @@ Lp_end:
     End Sub
 #End Region
 #Region "btnWrite Click"
-    Private Sub btnWrite_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnWrite_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWrite.Click
         btnWrite.Enabled = False
         cmdIOcheck.Enabled = False
-        Program_internal_data()
+        Program_firmware_load()
         Delay_ms(500)
         cmdResetSystem()
+        btnWrite.Enabled = True
+        cmdIOcheck.Enabled = True
     End Sub
 #End Region
 #Region "Timer"
-    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         Count_st = 0
     End Sub
     ''' <summary>
@@ -180,6 +182,61 @@ Lp_end:
         While Count_st = -1
             Application.DoEvents()
         End While
+    End Sub
+#End Region
+#Region "Serial line"
+    Private Sub frmIFP_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        If My.Application.CommandLineArgs.Count > 0 Then SerialPort1.PortName = My.Application.CommandLineArgs(0)
+    End Sub
+    Private Sub cmdIOcheck_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdIOcheck.Click
+        On Error Resume Next
+        If Not SerialPort1.IsOpen Then SerialPort1.Open()
+        Connect()
+        Link_flag = Ack_flag
+        txtInfo.Text = IIf(Link_flag, "On line.", "Off line.")
+    End Sub
+    Private Sub TX_out()
+        On Error Resume Next
+        SerialPort1.Write(Tx_buff)
+    End Sub
+    ''' <summary>
+    ''' Gathers the answer into Rx_buff until ACK or NAK follows what was there before, or about
+    ''' two seconds pass. Ack_flag is True only on ACK.
+    ''' </summary>
+    Private Sub Ack_chk()
+        On Error Resume Next
+        Dim Start As Integer, Wait As Integer
+        Start = Len(Rx_buff) + 1
+        Ack_flag = False
+        For Wait = 1 To 100
+            Delay_ms(20)
+            Rx_buff = Rx_buff & SerialPort1.ReadExisting()
+            If InStr(Start, Rx_buff, Chr(6)) > 0 Then Ack_flag = True
+            If Ack_flag Or InStr(Start, Rx_buff, Chr(21)) > 0 Then Exit Sub
+        Next
+    End Sub
+    Private Sub Rx_buff_clr()
+        Rx_buff = ""
+    End Sub
+    Private Sub Send_frame(ByVal Command As String)
+        Tx_buff = Chr(2) & Command & Chr(3)
+        TX_out()
+        Ack_chk()
+    End Sub
+    Private Sub Connect()
+        Send_frame("KSc")
+    End Sub
+    Private Sub Erase_flash()
+        Send_frame("KSe")
+    End Sub
+    Private Sub File_trans_on()
+        Send_frame("KSt1")
+    End Sub
+    Private Sub File_trans_off()
+        Send_frame("KSt0")
+    End Sub
+    Private Sub cmdResetSystem()
+        Send_frame("KSr")
     End Sub
 #End Region
 End Class
