@@ -31,8 +31,8 @@ Partial Friend Class frmIFP
             Beep()
             Exit Sub
         End If
-        ' The first line of this file beside the program holds the last chosen path. Without the
-        ' file, browsing starts at c:\.
+        ' The first line of this file beside the program holds the folder of the last chosen file.
+        ' Without the file, browsing starts at c:\.
         If (System.IO.File.Exists(My.Application.Info.DirectoryPath & "\" & "Mini RSA.int")) Then
             F = FreeFile()
             FileOpen(F, My.Application.Info.DirectoryPath & "\" & "Mini RSA.int", OpenMode.Input)
@@ -56,7 +56,7 @@ Partial Friend Class frmIFP
             MsgBox("Select Firmware file.", , "Warnimg.")
             Exit Sub
         End If
-        Setup_dir = OpenFileDialog1.FileName
+        Setup_dir = System.IO.Path.GetDirectoryName(OpenFileDialog1.FileName)
         F = FreeFile()
         FileOpen(F, My.Application.Info.DirectoryPath & "\" & "Mini RSA.int", OpenMode.Output)
         PrintLine(F, Setup_dir)
@@ -150,6 +150,8 @@ Partial Friend Class frmIFP
         End If
 ' Both the success path and every error path, including runtime errors from On Error, end here.
 Lp_end:
+        If Err.Number <> 0 Then txtProgress.Text = Err.Description
+        FileClose(F)
         btnWrite.Enabled = True
         cmdIOcheck.Enabled = True
         File_trans_off()

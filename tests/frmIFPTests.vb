@@ -17,6 +17,8 @@ Public Class frmIFPTests
         Form.cmdIOcheck.PerformClick()
         Process.Start("bash", "-c ""xdotool search --sync --name ^Open; sleep 1; xdotool type " & File & "; xdotool key Return; xdotool search --sync --name ^Warning; sleep 0.5; xdotool key Return""")
         Form.btnWrite.PerformClick()
+        ' A file that fails to load shows no warning box: stop waiting for it.
+        Process.Start("pkill", "-f ""name .Warning""").WaitForExit()
         Return Form
     End Function
 
@@ -35,10 +37,13 @@ Public Class frmIFPTests
         Dim Line As String = New String("A"c, 256)
         Using Form As frmIFP = Written("; board firmware", "!0001" & Line, "!0002" & Line, "!0003" & Line)
             Assert.Equal("Updated complete.", Form.txtProgress.Text)
-            Assert.Equal(File, IO.File.ReadAllLines(IO.Path.GetDirectoryName(GetType(frmIFP).Assembly.Location) & "/Mini RSA.int")(0))
+            Assert.Equal(IO.Path.GetDirectoryName(File), IO.File.ReadAllLines(IO.Path.GetDirectoryName(GetType(frmIFP).Assembly.Location) & "/Mini RSA.int")(0))
         End Using
         Using Form As frmIFP = Written("!0001 short")
             Assert.Equal("Writing error.", Form.txtProgress.Text)
+        End Using
+        Using Form As frmIFP = Written("; board firmware")
+            Assert.NotEqual("", Form.txtProgress.Text)
         End Using
     End Sub
 
