@@ -25,7 +25,7 @@ Partial Friend Class frmIFP
         On Error GoTo Lp_end
         Dim MsgResponse As MsgBoxResult
         Dim Index As Integer, Data1 As String
-        Dim ref_dat_table As Short
+        Dim Line_count As Short
         If (Link_flag = False) Then
             txtInfo.Text = "Off line."
             Beep()
@@ -70,16 +70,16 @@ Partial Friend Class frmIFP
                 ' Only lines starting with "!" are data lines. Every other line in the file is
                 ' skipped.
                 If Mid(Data1, 1, 1) = "!" Then
-                    REF_data_table(ref_dat_table) = Data1
-                    ref_dat_table = ref_dat_table + 1
+                    REF_data_table(Line_count) = Data1
+                    Line_count = Line_count + 1
                     Data1 = ""
                 End If
             End While
-            Ref_data_table_no = ref_dat_table
+            Ref_data_table_no = Line_count
 
             ' The "*" entry marks the end of the table for the send loop, so the table needs one
             ' slot more than the number of data lines.
-            REF_data_table(ref_dat_table) = "*"
+            REF_data_table(Line_count) = "*"
             prgBar1.Minimum = 0
             ' The maximum is the count minus one, so the last Index fills the bar. With 200 lines
             ' the maximum is 199.
